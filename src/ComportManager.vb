@@ -331,7 +331,7 @@ Public Class ComportManager
 
         ' Only binary data may bypass the window thread. Any other packet, and any connect,
         ' disconnect or error, switches delivery back to the window thread.
-        If e.EventType <> ReceivedEventArgs.PacketType.BinaryData Then
+        If e.EventType <> Comport.receivedEventType.DataEvent Then
             _raiseReceivedEventInUIThread = True
         End If
 
