@@ -99,8 +99,10 @@ Namespace Global.System.IO.Ports
         End Function
 
         Public Sub Write(buffer As Byte(), offset As Integer, count As Integer)
-            writer.Write(buffer, offset, count)
-            writer.Flush()
+            SyncLock writer
+                writer.Write(buffer, offset, count)
+                writer.Flush()
+            End SyncLock
         End Sub
 
         Public Sub Close()
