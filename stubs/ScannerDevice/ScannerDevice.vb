@@ -106,7 +106,7 @@ Public Class ScannerDevice
     End Sub
 
     Public Sub Connect()
-        Send(Encoding.ASCII.GetBytes(connectMessage))
+        If connectMessage IsNot Nothing Then Send(Encoding.ASCII.GetBytes(connectMessage))
     End Sub
 
     Public Sub Disconnect()
