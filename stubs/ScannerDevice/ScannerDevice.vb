@@ -175,15 +175,16 @@ Public Class ScannerDevice
         Dim code = String.Concat(buffer.Take(4).Select(Function(b) b.ToString("X2")))
         If code <> "FDFCFBFA" Then
             buffer.RemoveRange(0, 4)
+            Dim name = If(CodeNames.ContainsKey(code), CodeNames(code), code)
             SyncLock sendLock
-                If code = "F9F8F7F6" Then
+                If name = "ACK" Then
                     waitingAck = False
                     SendNext()
-                ElseIf code = "E1E0DFDE" AndAlso waitingAck Then
+                ElseIf name = "NACK" AndAlso waitingAck Then
                     Write(lastFrame)
                 End If
             End SyncLock
-            RaiseEvent Printed(If(CodeNames.ContainsKey(code), CodeNames(code), code))
+            RaiseEvent Printed(name)
             Return True
         End If
         If buffer.Count < 8 Then Return False
