@@ -216,4 +216,25 @@ Public Class JobTests
             Assert.True(form.BT_Exit.Enabled)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub UnpluggingBeforePairingFallsBack()
+        Using program = RunningProgram.Start(), master As New Scanner("COM45")
+            Dim form = program.Form
+            ShownQR(form.PB_Master, "BRIDGEUSBM:")
+            master.Unplug()
+            RunningProgram.WaitUntil(Function() form.LB_Master.Text = "Waiting USB..." AndAlso Not form.PB_Master.Visible)
+            master.Plug()
+            PairMaster(program, master)
+            Using target As New Scanner("COM46")
+                ShownQR(form.PB_Target, "BRIDGEUSBT:")
+                target.Unplug()
+                RunningProgram.WaitUntil(Function() form.LB_Target.Text = "Waiting USB..." AndAlso Not form.PB_Target.Visible)
+                target.Plug()
+                ShownQR(form.PB_Target, "BRIDGEUSBT:")
+                master.Unplug()
+                RunningProgram.WaitUntil(Function() form.LB_Master.Text = "Waiting USB..." AndAlso Not form.PB_Target.Visible)
+            End Using
+        End Using
+    End Sub
 End Class
