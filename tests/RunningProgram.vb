@@ -112,7 +112,7 @@ Friend Class Scanner
 
     Private ReadOnly lines As New List(Of String)
 
-    Public Sub New(portName As String, Optional hardwareID As String = "USB\VID_065A&PID_A002&REV_5000")
+    Public Sub New(portName As String, Optional hardwareID As String = Nothing)
         MyBase.New(portName, hardwareID:=hardwareID)
         AddHandler Printed, Sub(line)
                                 SyncLock lines

@@ -38,15 +38,15 @@ Public Class ScannerDevice
     Private lastFrame As Byte()
     Private connectMessage As String
 
-    Public Sub New(portName As String, Optional serialNo As String = Nothing, Optional version As String = "TH15J12U", Optional hardwareID As String = "USB\VID_065A&PID_A002&REV_5000")
+    Public Sub New(portName As String, Optional serialNo As String = Nothing, Optional version As String = Nothing, Optional hardwareID As String = Nothing)
         Me.PortName = portName
         Me.SerialNo = If(serialNo, "SN" & portName.Substring(3))
-        Me.Version = version
-        Me.HardwareID = hardwareID
+        Me.Version = If(version, "TH15J12U")
+        Me.HardwareID = If(hardwareID, "USB\VID_065A&PID_A002&REV_5000")
     End Sub
 
     Public Shared Sub Main(args As String())
-        Dim device = New ScannerDevice(args(0), args.ElementAtOrDefault(1), If(args.ElementAtOrDefault(2), "TH15J12U"), If(args.ElementAtOrDefault(3), "USB\VID_065A&PID_A002&REV_5000"))
+        Dim device = New ScannerDevice(args(0), args.ElementAtOrDefault(1), args.ElementAtOrDefault(2), args.ElementAtOrDefault(3))
         AddHandler device.Printed, AddressOf Console.WriteLine
         device.Plug()
         Do
