@@ -142,7 +142,7 @@ Public Class Comport
 
             sendData(HEAD_LENGTH) = CByte(sendSeqNo And &HFF)
             sendData(HEAD_LENGTH + 1) = CByte(sendSeqNo >> 8 And &HFF)
-            sendSeqNo += CUShort(1)
+            sendSeqNo = CUShort((sendSeqNo + 1) And &HFFFF)
 
             sendData(HEAD_LENGTH + 2) = CByte(data.Length And &HFF)
             sendData(HEAD_LENGTH + 3) = CByte(data.Length >> 8 And &HFF)
@@ -176,7 +176,7 @@ Public Class Comport
 
             sendData(HEAD_LENGTH) = CByte(sendSeqNo And &HFF)
             sendData(HEAD_LENGTH + 1) = CByte(sendSeqNo >> 8 And &HFF)
-            sendSeqNo += CUShort(1)
+            sendSeqNo = CUShort((sendSeqNo + 1) And &HFFFF)
 
             sendData(HEAD_LENGTH + 2) = CByte((dataWithSum.Length - 2) And &HFF)
             sendData(HEAD_LENGTH + 3) = CByte((dataWithSum.Length - 2) >> 8 And &HFF)
@@ -253,8 +253,10 @@ Public Class Comport
                                     ElseIf ByteArrayCompare(ByteBuf.Buf, NACK, 4) Then
                                         ByteBuf.Remove(4)
                                         ' NACK resends the exact bytes of the last data packet, so
-                                        ' its sequence number is reused.
+                                        ' its sequence number is reused. It awaits its ACK before
+                                        ' the next queued packet goes out.
                                         portObj.Write(lastSentData, 0, lastSentData.Length)
+                                        Exit Do
                                     Else
                                         If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, 4) Then
                                             RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.DisconnectReqEvent, Nothing))
@@ -344,8 +346,9 @@ Public Class Comport
                                     Else
                                         ' Sequence numbers start at 0 here and at 1 on the sending
                                         ' side, so the first frame expected is number 1 and each
-                                        ' later frame must be exactly one higher.
-                                        receiveSeqNo += CUShort(1)
+                                        ' later frame must be exactly one higher, 65535 being
+                                        ' followed by 0.
+                                        receiveSeqNo = CUShort((receiveSeqNo + 1) And &HFFFF)
                                         If NewReceivedSeqNo <> receiveSeqNo Then
                                             StartDone = False
                                             ByteBuf.Clear()
@@ -384,9 +387,9 @@ Public Class Comport
                     RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.DataEvent, retData))
                 End If
 
-                ' Keep going while the port still has unread bytes, because one event can cover
-                ' several frames.
-                If portObj.BytesToRead <= 0 Then
+                ' Keep going while the port or the buffer still has unread bytes, because one event
+                ' or one read can cover several frames.
+                If portObj.BytesToRead <= 0 And (ByteBuf.Length = 0 Or Not _opened Or _error) Then
                     Exit Do
                 End If
             Loop
