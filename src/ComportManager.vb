@@ -290,7 +290,10 @@ Public Class ComportManager
                     End If
                 End If
             End If
+            instance.Dispose()
         Next
+        instances.Dispose()
+        mgmtc.Dispose()
 
         Return ports
     End Function

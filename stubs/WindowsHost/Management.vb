@@ -4,14 +4,15 @@
 Namespace Global.System.Management
 
     Public Class ManagementClass
+        Implements IDisposable
 
         Public Sub New(path As String)
             ' The device-change broadcast starts with the first look at the plugged devices.
             Global.CloneBridge.DeviceChangeBroadcast.Start()
         End Sub
 
-        Public Function GetInstances() As List(Of ManagementObject)
-            Dim instances As New List(Of ManagementObject)
+        Public Function GetInstances() As ManagementObjectCollection
+            Dim instances As New ManagementObjectCollection
             For Each file In IO.Directory.GetFiles(".", "COM*.pnp")
                 Try
                     instances.Add(New ManagementObject(IO.File.ReadAllLines(file)))
@@ -21,9 +22,25 @@ Namespace Global.System.Management
             Next
             Return instances
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Holds no resources: the files are read whole by GetInstances.
+    ''' </summary>
+    Public Class ManagementObjectCollection
+        Inherits List(Of ManagementObject)
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class ManagementObject
+        Implements IDisposable
+
         Private ReadOnly _properties As New Dictionary(Of String, Object)
 
         Friend Sub New(lines As String())
@@ -40,5 +57,8 @@ Namespace Global.System.Management
                 Return value
             End Get
         End Property
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 End Namespace
