@@ -5,19 +5,18 @@ Imports System.Runtime.InteropServices
 Imports System.IO.Ports
 
 Public Class Comport
-    Inherits Object
 
     '''<summary>
     '''Raised when data or a connection control request is received
     '''</summary>
     '''<param name="e">A ReceivedEventArgs that contains the event data</param>
-    Public Shadows Event _ReceivedEvent(ByVal e As ReceivedEventArgs)
+    Public Event _ReceivedEvent(ByVal e As ReceivedEventArgs)
 
     '''<summary>
     '''Raised when a communication error occurs
     '''</summary>
     '''<param name="e">A ControlEventArgs that contains the event data</param>
-    Public Shadows Event _ErrorEvent(ByVal e As ControlEventArgs)
+    Public Event _ErrorEvent(ByVal e As ControlEventArgs)
 
     Private Shared SharedLockObject As Object = New Object
     Private Shared sharedPortID As Integer = 0
@@ -468,8 +467,8 @@ Public Class Comport
     ''' A fixed array of length + 1 bytes; Length counts the valid bytes from the start.
     ''' </summary>
     Private Class ByteBuffer
-        Public Sub New(ByVal length As Object)
-            ReDim _buf(CInt(length))
+        Public Sub New(ByVal length As Integer)
+            ReDim _buf(length)
             _length = 0
         End Sub
 
