@@ -245,19 +245,19 @@ Public Class Comport
                             ' NACK. Anything else drops the buffer and the whole send queue, and
                             ' DISCONNECT_REQ is also reported.
                             If waitingAck Then
-                                If ByteBuf.Length >= 4 Then
-                                    If ByteArrayCompare(ByteBuf.Buf, ACK, 4) Then
+                                If ByteBuf.Length >= HEAD_LENGTH Then
+                                    If ByteArrayCompare(ByteBuf.Buf, ACK, HEAD_LENGTH) Then
                                         waitingAck = False
-                                        ByteBuf.Remove(4)
-                                    ElseIf ByteArrayCompare(ByteBuf.Buf, NACK, 4) Then
-                                        ByteBuf.Remove(4)
+                                        ByteBuf.Remove(HEAD_LENGTH)
+                                    ElseIf ByteArrayCompare(ByteBuf.Buf, NACK, HEAD_LENGTH) Then
+                                        ByteBuf.Remove(HEAD_LENGTH)
                                         ' NACK resends the exact bytes of the last data packet, so
                                         ' its sequence number is reused. It awaits its ACK before
                                         ' the next queued packet goes out.
                                         portObj.Write(lastSentData, 0, lastSentData.Length)
                                         Exit Do
                                     Else
-                                        If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, 4) Then
+                                        If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, HEAD_LENGTH) Then
                                             RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.DisconnectReqEvent, Nothing))
                                         End If
                                         waitingAck = False
@@ -282,7 +282,7 @@ Public Class Comport
                                     ' Only framed data packets (more than 4 bytes) wait for an
                                     ' ACK. The 4-byte keep-connection request is written and
                                     ' forgotten.
-                                    If tmpData.Length > 4 Then
+                                    If tmpData.Length > HEAD_LENGTH Then
                                         lastSentData = tmpData
                                         waitingAck = True
                                     End If
@@ -299,18 +299,18 @@ Public Class Comport
                             ' at fixed offsets 4 to 7 from the buffer start. StartDone is cleared
                             ' once the frame is consumed or rejected.
                             If Not StartDone Then
-                                If ByteBuf.Length >= 4 Then
-                                    If ByteArrayCompare(ByteBuf.Buf, START_MARK, 4) Then
+                                If ByteBuf.Length >= HEAD_LENGTH Then
+                                    If ByteArrayCompare(ByteBuf.Buf, START_MARK, HEAD_LENGTH) Then
                                         StartDone = True
                                     Else
-                                        If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, 4) Then
+                                        If ByteArrayCompare(ByteBuf.Buf, DISCONNECT_REQ, HEAD_LENGTH) Then
                                             RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.DisconnectReqEvent, Nothing))
-                                        ElseIf ByteArrayCompare(ByteBuf.Buf, SUSSPEND_CONNECTION_REQ, 4) Then
+                                        ElseIf ByteArrayCompare(ByteBuf.Buf, SUSSPEND_CONNECTION_REQ, HEAD_LENGTH) Then
                                             RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.SuspendReqEvent, Nothing))
-                                        ElseIf ByteArrayCompare(ByteBuf.Buf, KEEP_CONNECTION_REQ, 4) Then
+                                        ElseIf ByteArrayCompare(ByteBuf.Buf, KEEP_CONNECTION_REQ, HEAD_LENGTH) Then
                                             RaiseEvent _ReceivedEvent(New ReceivedEventArgs(Me, receivedEventType.KeepConnectionReqEvent, Nothing))
                                         End If
-                                        ByteBuf.Remove(4)
+                                        ByteBuf.Remove(HEAD_LENGTH)
                                         Exit Do
                                     End If
                                 Else
@@ -360,7 +360,7 @@ Public Class Comport
                                             retData = ByteBuf.Read(8, DataLength + 2)
                                             ByteBuf.Remove(8 + DataLength + 2)
                                             StartDone = False
-                                            portObj.Write(ACK, 0, 4)
+                                            portObj.Write(ACK, 0, HEAD_LENGTH)
                                         End If
                                     End If
                                 Else
@@ -414,7 +414,7 @@ Public Class Comport
                             Dim tmpData As Byte()
                             tmpData = CType(SendQueue(0), Byte())
                             portObj.Write(tmpData, 0, tmpData.Length)
-                            If tmpData.Length > 4 Then
+                            If tmpData.Length > HEAD_LENGTH Then
                                 lastSentData = tmpData
                                 waitingAck = True
                             End If
