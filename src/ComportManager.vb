@@ -122,7 +122,7 @@ Public Class ComportManager
     End Property
 
     Public Sub onDeviceChanged(ByRef m As Message)
-        Dim DevChangeValue As DevChangeEvent = CType(CInt(CType(m.WParam, IntPtr)), DevChangeEvent)
+        Dim DevChangeValue As DevChangeEvent = CType(CInt(m.WParam), DevChangeEvent)
 
         If ((DevChangeValue = DevChangeEvent.DBT_DEVICEARRIVAL) Or (DevChangeValue = DevChangeEvent.DBT_DEVICEREMOVECOMPLETE)) Then
             ' The common header is read first, and the larger port structure only once the device
@@ -262,11 +262,10 @@ Public Class ComportManager
         Dim instances = mgmtc.GetInstances()
 
         For Each instance As ManagementObject In instances
-            Dim tmp As String = CStr(instance("ClassGuid"))
-            If (tmp IsNot Nothing) Then
+            Dim classGuid As String = CStr(instance("ClassGuid"))
+            If (classGuid IsNot Nothing) Then
                 ' The ClassGuid must equal the Ports device class, compared case-insensitively.
-                If (tmp.Equals(Ports_GUID, StringComparison.InvariantCultureIgnoreCase)) Then
-                    Dim deviceID As String = CStr(instance("DeviceID"))
+                If (classGuid.Equals(Ports_GUID, StringComparison.InvariantCultureIgnoreCase)) Then
                     Dim hwID() As String = CType(instance("HardwareID"), String())
 
                     usbname = ""
